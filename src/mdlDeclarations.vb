@@ -16,3 +16,11 @@ Public Enum ePumpType
     Standard
     Jumbo
 End Enum
+
+Public Enum eState
+    Idle
+    Pump
+    Retract
+    Stalled
+    Fault
+End Enum
