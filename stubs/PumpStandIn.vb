@@ -8,7 +8,7 @@ Public Class PumpStandIn
     Implements IDisposable
 
     Public ReadOnly IDN, SyringeSize As Integer
-    Public RefillSeconds As Double = 1
+    Private Const RefillSeconds As Double = 1
     Public Color(1) As Byte
     Public PcControl, Remote As Boolean
     Public Speed As Single
