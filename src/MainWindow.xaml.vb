@@ -227,6 +227,7 @@ Public Class MainWindow
 
             dpTimer.Stop()
             sw.Stop()
+            dpTimerState.Start()
             lineGradTime.X1 = 0
             lineGradTime.X2 = 0
 
