@@ -293,7 +293,7 @@ Public Class MainWindow
 
             Dim Pmp As clsPump = Pump(index)
             ' ml/min              1ml     1min
-            Dim volSec As Single = Pmp.SyringeSize / (Pmp.PumpRate1 + Pmp.PumpRate2)
+            Dim volSec As Single = Pmp.SyringeSize / ((Pmp.PumpRate1 + Pmp.PumpRate2) / 2)
 
             Dim gLine = pLine(index)
 
