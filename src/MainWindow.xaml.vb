@@ -105,11 +105,11 @@ Public Class MainWindow
         ' Pump indexes and CommandParameter are 1-based, while the Pump list is 0-based.
         Dim pNum As Integer = CType(sender, Button).CommandParameter
 
-        Pump(pNum - 1).Retrack()
+        Pump(pNum - 1).Retract()
         Pump(pNum - 1).BtnStartStopContent = "Start"
 
         ' The timestamp is read only by the demo tick to simulate the refill.
-        Pump(pNum - 1).retrackStartTime = Now
+        Pump(pNum - 1).retractStartTime = Now
         If flDemoMode Then Pump(pNum - 1).state = eState.Retract
 
     End Sub
@@ -455,7 +455,7 @@ Public Class MainWindow
     Private Sub stateTimeDemoMode_tick()
         For i = 0 To Pump.Count - 1
             If Pump(i).state = eState.Retract Then
-                Dim tstart As Single = (Now - Pump(i).retrackStartTime).TotalMilliseconds
+                Dim tstart As Single = (Now - Pump(i).retractStartTime).TotalMilliseconds
                 ' A demo refill always takes 5000 ms, whatever the syringe size. Example: size 5
                 ' after 2000 ms gives 2.
                 Dim vol As Single = Pump(i).SyringeSize * tstart / 5000

@@ -17,7 +17,7 @@ Public Class clsPump
 
     Public comPort As String
     Public state As eState
-    Public retrackStartTime As Date
+    Public retractStartTime As Date
 
     Private port As IO.Ports.SerialPort
 
@@ -155,7 +155,7 @@ Public Class clsPump
     End Sub
 
     ''' <summary>Draws the plunger back to refill the syringe.</summary>
-    Public Sub Retrack()
+    Public Sub Retract()
         Request(CmdRetract)
     End Sub
 

@@ -78,7 +78,7 @@ Public Class PumpTests
         Pmp.StartPumping()
         WaitFor(Function() Pmp.getState = eState.Stalled)
 
-        Pmp.Retrack()
+        Pmp.Retract()
         Assert.Equal(eState.Retract, Pmp.getState)
         WaitFor(Function() Pmp.getState = eState.Idle)
         Assert.Equal(5, Pmp.VolumeLeft)
@@ -108,7 +108,7 @@ Public Class PumpTests
         Pmp.setSpeed(1)
         Pmp.StartPumping()
         Assert.Equal(eState.Pump, Pmp.state)
-        Pmp.Retrack()
+        Pmp.Retract()
         Pmp.StopPumping()
         Assert.Equal(eState.Idle, Pmp.state)
     End Sub
