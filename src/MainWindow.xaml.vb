@@ -27,13 +27,13 @@ Public Class MainWindow
 
     Private Async Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
 
-        AddHandler dpTimer.Tick, AddressOf gradTimer_click
+        AddHandler dpTimer.Tick, AddressOf gradTimer_tick
         dpTimer.Interval = New TimeSpan(0, 0, 0, 0, 250)
 
         AddHandler dpTimerState.Tick, AddressOf StateTimer_tick
         dpTimerState.Interval = New TimeSpan(0, 0, 1)
 
-        AddHandler dpTimerStateDemoMode.Tick, AddressOf stateTimeDemoMode_tick
+        AddHandler dpTimerStateDemoMode.Tick, AddressOf StateTimerDemoMode_tick
         dpTimerStateDemoMode.Interval = New TimeSpan(0, 0, 0, 0, 100)
 
         ' The window is shown first so it is visible while the port scan runs on a worker thread.
@@ -236,7 +236,7 @@ Public Class MainWindow
 
     End Sub
 
-    Private Sub gradTimer_click()
+    Private Sub gradTimer_tick()
 
         elapsedTime = sw.ElapsedMilliseconds / 1000
 
@@ -452,7 +452,7 @@ Public Class MainWindow
 
     End Sub
 
-    Private Sub stateTimeDemoMode_tick()
+    Private Sub StateTimerDemoMode_tick()
         For i = 0 To Pump.Count - 1
             If Pump(i).state = eState.Retract Then
                 Dim tstart As Single = (Now - Pump(i).retractStartTime).TotalMilliseconds
