@@ -50,18 +50,18 @@ Public Class MainWindow
             flDemoMode = True
 
             For i = 0 To 2
-                Dim RR As New clsPump
+                Dim Pmp As New clsPump
 
-                RR.PumpRate1 = 0
-                RR.PumpRate2 = 0
-                RR.SyringeSize = 5
-                RR.PumpType = ePumpType.Standard
+                Pmp.PumpRate1 = 0
+                Pmp.PumpRate2 = 0
+                Pmp.SyringeSize = 5
+                Pmp.PumpType = ePumpType.Standard
                 ' Col and Index are read from Pump.Count before Add, giving demo pumps colors 0..2
                 ' and indexes 1..3.
-                RR.Col = PumpColor(Pump.Count)
-                RR.Index = Pump.Count + 1
+                Pmp.Col = PumpColor(Pump.Count)
+                Pmp.Index = Pump.Count + 1
 
-                Pump.Add(RR)
+                Pump.Add(Pmp)
             Next
         End If
 
@@ -258,7 +258,7 @@ Public Class MainWindow
 
         For i = 0 To Pump.Count - 1
             ' Linear interpolation. Example: rates 2 and 6, duration 100 s, 25 s elapsed gives 3.
-            Dim RR = Pump(i).PumpRate1 + (Pump(i).PumpRate2 - Pump(i).PumpRate1) * elapsedTime / gradientDuration
+            Dim rate = Pump(i).PumpRate1 + (Pump(i).PumpRate2 - Pump(i).PumpRate1) * elapsedTime / gradientDuration
             If flDemoMode = False Then
                 Select Case Pump(i).getState
                     Case eState.Pump
@@ -266,7 +266,7 @@ Public Class MainWindow
                         ' pumps one tick can take longer than the 250 ms interval and later ticks
                         ' are delayed.
                         Thread.Sleep(200)
-                        Pump(i).setSpeed(RR)
+                        Pump(i).setSpeed(rate)
                     Case eState.Idle
                         Pump(i).BtnStartStopContent = "Start"
                 End Select
@@ -292,8 +292,8 @@ Public Class MainWindow
         For index = 0 To Pump.Count - 1
 
             Dim Pmp As clsPump = Pump(index)
-            ' ml/min              1ml     1min
-            Dim volSec As Single = Pmp.SyringeSize / ((Pmp.PumpRate1 + Pmp.PumpRate2) / 2)
+            ' Minutes a full syringe lasts: ml / (ml/min).
+            Dim syringeMinutes As Single = Pmp.SyringeSize / ((Pmp.PumpRate1 + Pmp.PumpRate2) / 2)
 
             Dim gLine = pLine(index)
 
@@ -301,17 +301,17 @@ Public Class MainWindow
                 gLine.X1 = 0
                 gLine.Y1 = cnvsGradient.ActualHeight * (1 - Pmp.PumpRate1 / Rmax)
 
-                If volSec * 60 >= gradientDuration Then
+                If syringeMinutes * 60 >= gradientDuration Then
                     'no warning
                     gLine.X2 = cnvsGradient.ActualWidth
                     gLine.Y2 = cnvsGradient.ActualHeight * (1 - Pmp.PumpRate2 / Rmax)
                 Else
                     'warning
                     flWarning = True
-                    ' With volSec 1 (60 s) and a 120 s gradient, the line stops at half the canvas
-                    ' width, and Y2 is the interpolated rate at that point.
-                    gLine.X2 = cnvsGradient.ActualWidth * 60 * volSec / gradientDuration
-                    gLine.Y2 = cnvsGradient.ActualHeight * (1 - (Pmp.PumpRate1 + (Pmp.PumpRate2 - Pmp.PumpRate1) * volSec * 60 / gradientDuration) / Rmax)
+                    ' With syringeMinutes 1 (60 s) and a 120 s gradient, the line stops at half the
+                    ' canvas width, and Y2 is the interpolated rate at that point.
+                    gLine.X2 = cnvsGradient.ActualWidth * 60 * syringeMinutes / gradientDuration
+                    gLine.Y2 = cnvsGradient.ActualHeight * (1 - (Pmp.PumpRate1 + (Pmp.PumpRate2 - Pmp.PumpRate1) * syringeMinutes * 60 / gradientDuration) / Rmax)
 
                 End If
             End If
@@ -455,10 +455,10 @@ Public Class MainWindow
     Private Sub StateTimerDemoMode_tick()
         For i = 0 To Pump.Count - 1
             If Pump(i).state = eState.Retract Then
-                Dim tstart As Single = (Now - Pump(i).retractStartTime).TotalMilliseconds
+                Dim elapsedMs As Single = (Now - Pump(i).retractStartTime).TotalMilliseconds
                 ' A demo refill always takes 5000 ms, whatever the syringe size. Example: size 5
                 ' after 2000 ms gives 2.
-                Dim vol As Single = Pump(i).SyringeSize * tstart / 5000
+                Dim vol As Single = Pump(i).SyringeSize * elapsedMs / 5000
 
                 If vol >= Pump(i).SyringeSize Then
                     Pump(i).state = eState.Idle
