@@ -316,8 +316,6 @@ Public Class MainWindow
                 End If
             End If
 
-            gLine = Nothing
-
         Next
         If flWarning Then
             lblWarning.Content = "Warning: One or more pumps do not have sufficient volume for the gradient!"
